@@ -4,7 +4,7 @@
 ' where that file is absent, the version is not installed and creating it fails.
 Public MustInherit Class DTE
     Public ReadOnly Property Commands As Commands
-    Public Property UserControl As Boolean = True
+    Public Property UserControl As Boolean
 
     Protected Sub New()
         Dim progId As ProgIdAttribute = Attribute.GetCustomAttribute(Me.GetType(), GetType(ProgIdAttribute))
