@@ -11,11 +11,7 @@ Public Class InstallerTests
         Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Path.Combine(temp, "registry"))
         Environment.SetEnvironmentVariable("ALLUSERSPROFILE", "/usr/share")
         Environment.SetEnvironmentVariable("VS_COMMANDS_DIR", temp)
-        For Each file As String In {userAddin, allUsersAddin, helpUrl}
-            Directory.CreateDirectory(Path.GetDirectoryName(file))
-            IO.File.WriteAllText(file, "%INSTALL_PATH%\addin.dll")
-        Next
-        Registry.LocalMachine.CreateSubKey(lookInFolders).SetValue("%VSMYDOCUMENTS%\Addins", "")
+        Directory.CreateDirectory(temp)
     End Sub
 
     ' Does the host's part as the example does: a Context whose Parameters hold the arguments.
@@ -35,6 +31,11 @@ Public Class InstallerTests
     <Fact>
     Public Sub InstallWritesTheFolderIntoEachFileAndRegistersTheAddinFolderOnce()
         Try
+            For Each file As String In {userAddin, allUsersAddin, helpUrl}
+                Directory.CreateDirectory(Path.GetDirectoryName(file))
+                IO.File.WriteAllText(file, "%INSTALL_PATH%\addin.dll")
+            Next
+            Registry.LocalMachine.CreateSubKey(lookInFolders).SetValue("%VSMYDOCUMENTS%\Addins", "")
             NewInstaller().Install(New Hashtable())
             Assert.Equal("%INSTALL_PATH%\addin.dll", IO.File.ReadAllText(userAddin))
             Assert.Single(LookInFolderNames())
