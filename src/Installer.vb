@@ -54,6 +54,8 @@ Imports System.IO
             ' Ensures that the path to VBdocmanNET.addin is in the search path of VS2005
             ensureVS2005addInPath(getAllUsersAppDataFolderInVS2005Format())
         Catch ex As Exception
+            ' A failure, such as the missing parameter above, reaches the host, which aborts the setup.
+            Throw
         End Try
     End Sub
 

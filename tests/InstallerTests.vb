@@ -36,7 +36,7 @@ Public Class InstallerTests
                 IO.File.WriteAllText(file, "%INSTALL_PATH%\addin.dll")
             Next
             Registry.LocalMachine.CreateSubKey(lookInFolders).SetValue("%VSMYDOCUMENTS%\Addins", "")
-            NewInstaller().Install(New Hashtable())
+            Assert.Throws(Of Configuration.Install.InstallException)(Sub() NewInstaller().Install(New Hashtable()))
             Assert.Equal("%INSTALL_PATH%\addin.dll", IO.File.ReadAllText(userAddin))
             Assert.Single(LookInFolderNames())
 
