@@ -96,8 +96,9 @@ Imports System.IO
     ''' </summary>
     Private Sub ensureVS2005addInPath(ByVal path As String)
         Try
-            Dim regAddins As RegistryKey = Registry.LocalMachine.OpenSubKey("Software")
-            regAddins = regAddins.OpenSubKey("Microsoft\VisualStudio\8.0\AutomationOptions\LookInFolders", True)
+            Dim regSoftware As RegistryKey = Registry.LocalMachine.OpenSubKey("Software")
+            Dim regAddins As RegistryKey = regSoftware.OpenSubKey("Microsoft\VisualStudio\8.0\AutomationOptions\LookInFolders", True)
+            regSoftware.Close()
 
             If path.EndsWith("\") Then
                 path = path.Substring(0, path.Length - 1)
@@ -109,12 +110,14 @@ Imports System.IO
                     vbName = vbName.Substring(0, vbName.Length - 1)
                 End If
                 If vbName = path Then
+                    regAddins.Close()
                     Return
                 End If
             Next
 
             ' The folder is the value name and the data is an empty string.
             regAddins.SetValue(path, "")
+            regAddins.Close()
         Catch ex As Exception
         End Try
     End Sub
