@@ -104,12 +104,12 @@ Imports System.IO
                 path = path.Substring(0, path.Length - 1)
             End If
 
-            Dim vbNames() As String = regAddins.GetValueNames()
-            For Each vbName As String In vbNames
-                If vbName.EndsWith("\") Then
-                    vbName = vbName.Substring(0, vbName.Length - 1)
+            Dim valueNames() As String = regAddins.GetValueNames()
+            For Each valueName As String In valueNames
+                If valueName.EndsWith("\") Then
+                    valueName = valueName.Substring(0, valueName.Length - 1)
                 End If
-                If vbName = path Then
+                If valueName = path Then
                     regAddins.Close()
                     Return
                 End If
