@@ -44,11 +44,11 @@ Imports System.IO
             End If
 
             Dim userAppDataPath As String = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData)
-            Dim allUsersProfilePath As String = Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData)
+            Dim allUsersAppDataPath As String = Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData)
             ' Both the per-user and all-users .addin files are patched. A file that is absent
             ' is skipped because replaceInFile ignores errors.
             replaceInFile(Path.Combine(userAppDataPath, "Microsoft\MSEnvShared\Addins\vbdocmanNet.addin"), "%INSTALL_PATH%", InstallationFolder)
-            replaceInFile(Path.Combine(allUsersProfilePath, "Microsoft\MSEnvShared\Addins\vbdocmanNet.addin"), "%INSTALL_PATH%", InstallationFolder)
+            replaceInFile(Path.Combine(allUsersAppDataPath, "Microsoft\MSEnvShared\Addins\vbdocmanNet.addin"), "%INSTALL_PATH%", InstallationFolder)
             ' The help link is a URL, so it gets forward slashes, e.g. C:\Tools -> C:/Tools.
             replaceInFile(Path.Combine(InstallationFolder, "VBdocman .NET Help.url"), "%INSTALL_PATH%", InstallationFolder.Replace("\", "/"))
             ' Ensures that the path to VBdocmanNET.addin is in the search path of VS2005
