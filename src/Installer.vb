@@ -176,7 +176,7 @@ Imports System.IO
             Dim commandNames As New Collection
             ' Names are copied out first so that deleting commands does not change the
             ' collection while it is being enumerated.
-            For Each command In CType(dteObject.Commands, System.Collections.IEnumerable)
+            For Each command In dteObject.Commands
                 commandNames.Add(command.Name)
             Next
 
